@@ -83,23 +83,23 @@ Public Class FileLoader
                     ' The root is expected as the second child node, after the XML declaration.
                     ' Without one the lookup gives Nothing, and the parse-error message is shown.
                     If .ChildNodes.Item(1).Name = "CursorCommanderMap" Then
-                        Name = .ChildNodes.Item(1).Attributes.Item("name").Value
+                        Name = .ChildNodes.Item(1).Attributes.ItemOf("name").Value
                         For Each Node In .ChildNodes.Item(1).ChildNodes
                             If Node.Name = "Range" Then
                                 RangeItem = New Range
                                 With RangeItem
-                                    .name = Node.Attributes.Item("name").Value
+                                    .name = Node.Attributes.ItemOf("name").Value
                                     ' Attribute text is converted to Integer on assignment. A
                                     ' missing or non-numeric attribute throws and ends the whole
                                     ' load, and ranges already added stay in the list.
-                                    .left = Node.Attributes.Item("left").Value
-                                    .top = Node.Attributes.Item("top").Value
-                                    .width = Node.Attributes.Item("width").Value
-                                    .height = Node.Attributes.Item("height").Value
-                                    .command = Node.Attributes.Item("command").Value
+                                    .left = Node.Attributes.ItemOf("left").Value
+                                    .top = Node.Attributes.ItemOf("top").Value
+                                    .width = Node.Attributes.ItemOf("width").Value
+                                    .height = Node.Attributes.ItemOf("height").Value
+                                    .command = Node.Attributes.ItemOf("command").Value
                                     ' mode is optional and defaults to "Start".
                                     Try
-                                        .mode = Node.Attributes.Item("mode").Value
+                                        .mode = Node.Attributes.ItemOf("mode").Value
                                     Catch ex As Exception
                                         .mode = "Start"
                                     End Try

@@ -58,7 +58,7 @@ Public Class SettingLoader
                     ' The root is read as the second child node, after the XML declaration.
                     With .ChildNodes.Item(1)
                         If .Name = "CursorCommanderSettings" Then
-                            TcpPortText = .Attributes.Item("tcp-port").Value
+                            TcpPortText = .Attributes.ItemOf("tcp-port").Value
                             ' IsNumeric also accepts decimals and large values. "8080.6" becomes
                             ' 8081, and a value beyond Int32 throws and is reported as a parse
                             ' error. The port is stored back as text.
