@@ -27,7 +27,8 @@ Public Class CursorCommanderTests
 
     <Fact>
     Public Sub OpenedMapIsShownKeptAndReopened()
-        Call New SystemReg("CursorCommander").SetValue("MapFile", "")
+        Dim registry As New SystemReg("CursorCommander"), usersMap As String = registry.GetValue("MapFile", "")
+        registry.SetValue("MapFile", "")
         Dim form = Start()
         TestScreen.OnUi(Sub() form.OpenMap(TwoRanges))
         Assert.Equal("CursorCommander - Sample", form.Text)
@@ -35,15 +36,18 @@ Public Class CursorCommanderTests
         TestScreen.OnUi(AddressOf form.Close)
 
         Dim again = Start()
+        TestScreen.OnUi(AddressOf again.Close)
+        registry.SetValue("MapFile", usersMap)
         Assert.Equal("CursorCommander - Sample", again.Text)
         Assert.Equal(2, again.Field.FieldPanels.Count)
-        TestScreen.OnUi(AddressOf again.Close)
     End Sub
 
     <Fact>
     Public Sub CommandOfTheEnteredRangeIsSentOnceToEveryClient()
-        Call New SystemReg("CursorCommander").SetValue("MapFile", TwoRanges)
+        Dim registry As New SystemReg("CursorCommander"), usersMap As String = registry.GetValue("MapFile", "")
+        registry.SetValue("MapFile", TwoRanges)
         Dim form = Start()
+        registry.SetValue("MapFile", usersMap)
         Dim received As New Concurrent.BlockingCollection(Of String)
         Dim client As New ServerClient.VirtualClient
         AddHandler client.Event_ReceivedTextData, Sub(ByRef c As ServerClient.VirtualClient, text As String) received.Add(text)

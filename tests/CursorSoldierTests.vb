@@ -40,7 +40,8 @@ Public Class CursorSoldierTests
         Dim port As Integer = ServerClientTests.FreePort()
         Dim path As String = IO.Path.GetTempFileName()
         Settings(port, LampCheck("LAMP", 0)).Save(path)
-        Call New SystemReg("CursorSoldier").SetValue("SettingFile", path)
+        Dim registry As New SystemReg("CursorSoldier"), usersSettings As String = registry.GetValue("SettingFile", Nothing)
+        registry.SetValue("SettingFile", path)
         Dim lampForm = TestScreen.Paint(Color.Red, Lamp)
         ColorAbsorber.SharedInstance = New ColorAbsorber
         Dim form As Form1 = Nothing
@@ -61,9 +62,14 @@ Public Class CursorSoldierTests
             Dim other As String = IO.Path.GetTempFileName()
             Settings(ServerClientTests.FreePort(), "").Save(other)
             TestScreen.OnUi(Sub() form.LoadSettings(other))
-            Assert.Equal(other, New SystemReg("CursorSoldier").GetValue("SettingFile", ""))
+            Assert.Equal(other, registry.GetValue("SettingFile", ""))
         Finally
             TestScreen.OnUi(AddressOf form.Close)
+            If usersSettings Is Nothing Then
+                Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\CursorSoldier", True).DeleteValue("SettingFile")
+            Else
+                registry.SetValue("SettingFile", usersSettings)
+            End If
             TestScreen.Close(lampForm)
         End Try
         Assert.False(ColorAbsorber.SharedInstance.ReceiveProcessIsRunning)
