@@ -127,7 +127,7 @@ Public Class CursorSoldierTests
         With info.ScreenCheckList(1).CheckItems(0)
             Assert.Equal({20, 2, 3, 30}, {.Interval, .TrueDetect, .FalseDetect, .Capture.ReLimit})
             Assert.False(.Capture.Interlace)
-            Assert.Equal(New Size(7, 7), .Capture.CreateBitmap().Size - New Size(1, 1))
+            Assert.Equal(New Size(8, 8), .Capture.CreateBitmap().Size)
         End With
         document.DocumentElement.SetAttribute("interlace", "1")
         info.Initialize(document.DocumentElement)
