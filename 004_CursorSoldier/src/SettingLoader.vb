@@ -72,7 +72,7 @@ Public Class SettingLoader
 								Me.UdpPort = strBuf
 								Me.IsLoaded = True
 							Else
-								MsgBox("tcp-portの値が不適切です。" & vbCrLf & Me.ConfigFilePath, MsgBoxStyle.Critical)
+								MsgBox("udp-portの値が不適切です。" & vbCrLf & Me.ConfigFilePath, MsgBoxStyle.Critical)
 								Me.IsLoaded = False
 							End If
 						Else
