@@ -85,6 +85,12 @@ Public Class ServerClientTests
         server.Listener.StopListening()
         Assert.False(server.Listener.IsRunning)
         Assert.Throws(Of SocketException)(Sub() Call New TcpClient("127.0.0.1", server.Port).Close())
+        Assert.True(server.Listener.Initialize(server.Port))
+        server.Listener.StartListening()
+        Using again As New TcpClient("127.0.0.1", server.Port)
+            server.NextPeer()
+        End Using
+        server.Listener.StopListening()
     End Sub
 
     <Fact>
@@ -98,6 +104,10 @@ Public Class ServerClientTests
         Assert.Equal("back", client.NextText())
         client.Client.Close()
         Assert.True(accepted.Shutdown.Wait(5000))
+        Assert.True(client.Client.Initialize("127.0.0.1", server.Port))
+        client.Client.Connect()
+        server.NextPeer().Client.SendText("again")
+        Assert.Equal("again", client.NextText())
         server.Listener.StopListening()
     End Sub
 
@@ -122,7 +132,7 @@ Public Class ServerClientTests
     End Sub
 
     <Fact>
-    Public Sub SeveralFramesInOneReadArriveInOrder()
+    Public Sub SeveralFramesInOneReadArriveInOrderAndAResetEndsTheSession()
         Dim server As New Server
         Using raw As New TcpClient("127.0.0.1", server.Port)
             Dim accepted As Peer = server.NextPeer()
@@ -132,6 +142,10 @@ Public Class ServerClientTests
             Next
             raw.GetStream().Write(bytes.ToArray(), 0, bytes.Count)
             Assert.Equal({"one", "two", "three"}, {accepted.NextText(), accepted.NextText(), accepted.NextText()})
+            raw.Client.LingerState = New LingerOption(True, 0)
+            raw.Client.Close()
+            Assert.True(accepted.Shutdown.Wait(5000))
+            Assert.False(accepted.Client.Initialized)
         End Using
         server.Listener.StopListening()
     End Sub
@@ -164,6 +178,7 @@ Public Class ServerClientTests
         Assert.True(listener.Initialize(port))
         Assert.True(listener.Initialize(port))
         Assert.Contains(messages, Function(m) m.StartsWith("ConnectionListener/Initialize:"))
+        listener.StopListening()
 
         Dim server As New Server
         Dim client As Peer = Connect(server)

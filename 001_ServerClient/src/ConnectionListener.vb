@@ -136,6 +136,8 @@ Public Class ConnectionListener
     Public Sub StartListening()
         If Initialized = True Then
             If Me.IsRunning = False Then
+                ' Set before the thread starts, so a second call at once sees it running.
+                Me.IsRunning = True
                 Me.pv_ListeningThread.Start()
                 RaiseEvent Event_OccurredMessage("ConnectionListener/StartListening:リッスン処理を開始しました。")
                 RaiseEvent Event_StartedListening()
@@ -148,7 +150,6 @@ Public Class ConnectionListener
         Return
     End Sub
     Private Sub StartListeningMainProcess()
-        Me.IsRunning = True
         Try
             While Me.IsRunning = True
                 ' Clear any leftover signal before issuing the next accept.
@@ -190,11 +191,19 @@ Public Class ConnectionListener
         Catch ex As Exception
 
         End Try
-        ' Wait for the listening thread to end before the socket is closed under it.
-        Me.pv_ListeningThread.Join()
+        ' Wait for the listening thread to end before the socket is closed under it. A thread that
+        ' never started has nothing to wait for.
+        If Me.pv_ListeningThread.IsAlive Then
+            Me.pv_ListeningThread.Join()
+        End If
         ' Closing the socket ends any pending BeginAccept. EndAccept then throws, and the error is
         ' reported from AcceptCallback.
         Me.ListeningSocket.Close()
+        ' A closed socket cannot bind again and an ended thread cannot start again, so the next
+        ' Initialize and StartListening get new ones.
+        Me.ListeningSocket = New Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Stream, Net.Sockets.ProtocolType.Tcp)
+        Me.pv_ListeningThread = New System.Threading.Thread(AddressOf StartListeningMainProcess)
+        Me.pv_ListeningThread.IsBackground = True
         Me.IsRunning = False
         Me.Initialized = False
         RaiseEvent Event_OccurredMessage("ConnectionListener/StopListening:リッスン処理を停止しました。再開時にはInitializeを行って下さい。")

@@ -64,7 +64,7 @@ Public Class UdpVirtualClient
             End If
             Me.UdpServer = New UdpClient(Me.Port)
             ' スレッドが残っているかもしれない
-            If Me.pv_ListeningThread Is Nothing Then
+            If Me.pv_ListeningThread IsNot Nothing Then
                 Try
                     Me.pv_ListeningThread.Abort()
                     Try
@@ -106,11 +106,11 @@ Public Class UdpVirtualClient
             Try
                 Me.pv_ListeningThread.Abort()
             Catch ex As Exception
-                Try
-                    Me.pv_ListeningThread.Join()
-                Catch ex2 As Exception
+            End Try
+            Try
+                Me.pv_ListeningThread.Join()
+            Catch ex2 As Exception
 
-                End Try
             End Try
         End If
     End Sub

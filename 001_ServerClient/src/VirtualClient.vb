@@ -402,27 +402,32 @@ Public Class VirtualClient
     ''' </remarks>
     Public Sub Close()
         If Me.Initialized Then
-            If SessionSocket.Connected Then
-                Try
+            Try
+                ' Cleared first, so the receive callback that the close wakes does not take it for
+                ' the partner's shutdown.
+                Initialized = False
+                Started = False
+                ' A socket that the partner reset is no longer connected, but it is still closed
+                ' and the threads are still stopped.
+                If SessionSocket.Connected Then
                     SessionSocket.Shutdown(SocketShutdown.Both)
-                    SessionSocket.Close()
-                    ReceiveProcessIsRunning = False
-                    pv_ReceivingSignal.Set()
-                    CatchingProcessIsRunning = False
-                    pv_CatchingSignal.Set()
-                    SendingProcessIsRunning = False
-                    pv_SendingSignal.Set()
+                Else
+                    RaiseEvent Event_OccurredMessage("VirtualClient/Close:既に切断されています。")
+                End If
+                SessionSocket.Close()
+                ReceiveProcessIsRunning = False
+                pv_ReceivingSignal.Set()
+                CatchingProcessIsRunning = False
+                pv_CatchingSignal.Set()
+                SendingProcessIsRunning = False
+                pv_SendingSignal.Set()
 
-                    SessionSocket = Nothing
-                    Initialized = False
+                SessionSocket = Nothing
 
-                    RaiseEvent Event_OccurredMessage("VirtualClient/Close:切断処理が完了しました。")
-                Catch ex As Exception
-                    RaiseEvent Event_OccurredMessage("VirtualClient/Close:切断処理が失敗しました。/" & ex.Message)
-                End Try
-            Else
-                RaiseEvent Event_OccurredMessage("VirtualClient/Close:既に切断されています。")
-            End If
+                RaiseEvent Event_OccurredMessage("VirtualClient/Close:切断処理が完了しました。")
+            Catch ex As Exception
+                RaiseEvent Event_OccurredMessage("VirtualClient/Close:切断処理が失敗しました。/" & ex.Message)
+            End Try
         Else
             RaiseEvent Event_OccurredMessage("VirtualClient/Close:初期化が未完了です。")
         End If
@@ -485,14 +490,19 @@ Public Class VirtualClient
             Else
                 'ソケットは開いてるけど何も受信してない場合はソケットが閉じられていると判断
                 RaiseEvent Event_OccurredMessage("VirtualClient/ReceiveDataCallback:切断されました。")
-                Close()
-                RaiseEvent Event_PartnerShutdown(Me)
+                ' Only the session's own socket, and only when Close has not run already.
+                If Me.Initialized AndAlso ClientSocket Is SessionSocket Then
+                    Close()
+                    RaiseEvent Event_PartnerShutdown(Me)
+                End If
             End If
         Catch ex As Exception
             '予防的交通事故対策
             RaiseEvent Event_OccurredMessage("VirtualClient/ReceiveDataCallback:閉じました。")
-            Close()
-            RaiseEvent Event_PartnerShutdown(Me)
+            If Me.Initialized AndAlso ClientSocket Is SessionSocket Then
+                Close()
+                RaiseEvent Event_PartnerShutdown(Me)
+            End If
         End Try
         pv_ReceivingSignal.Set()
     End Sub
@@ -543,7 +553,7 @@ Public Class VirtualClient
                         SyncLock CatchedDataQueue
                             CatchedDataQueue.Enqueue(NewItem)
                         End SyncLock
-                        RetVal = DataPreparation(NewByteData(argBytes, SearchStartPoint + tmpSize - 1))
+                        RetVal = DataPreparation(NewByteData(argBytes, SearchStartPoint + tmpSize))
                     End If
                 End If
             End If
@@ -783,9 +793,10 @@ Public Class VirtualClient
     Public Function SaveFile(argSavePath As String, ByRef argFileBytes As Byte()) As Boolean
         Dim RetVal As Boolean = False
         Try
-            Dim NewFileStream As New System.IO.FileStream(argSavePath, IO.FileMode.Create, IO.FileAccess.Write)
-            NewFileStream.Write(argFileBytes, 0, argFileBytes.Length)
-            NewFileStream.Close()
+            Using NewFileStream As New System.IO.FileStream(argSavePath, IO.FileMode.Create, IO.FileAccess.Write)
+                NewFileStream.Write(argFileBytes, 0, argFileBytes.Length)
+                NewFileStream.Close()
+            End Using
             RetVal = True
         Catch ex As Exception
 
@@ -797,10 +808,11 @@ Public Class VirtualClient
         Dim RetVal As Boolean = False
         If System.IO.File.Exists(argFilePath) Then
             Try
-                Dim NewFileStream As New System.IO.FileStream(argFilePath, IO.FileMode.Open)
-                ReDim argFileBytes(CInt(NewFileStream.Length - 1))
-                NewFileStream.Read(argFileBytes, 0, argFileBytes.Length)
-                NewFileStream.Close()
+                Using NewFileStream As New System.IO.FileStream(argFilePath, IO.FileMode.Open, IO.FileAccess.Read)
+                    ReDim argFileBytes(CInt(NewFileStream.Length - 1))
+                    NewFileStream.Read(argFileBytes, 0, argFileBytes.Length)
+                    NewFileStream.Close()
+                End Using
                 RetVal = True
             Catch ex As Exception
 
