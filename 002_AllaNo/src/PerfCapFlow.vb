@@ -182,6 +182,8 @@ Partial Public Class Capture
 
             ' 新しいスレッドを用意
             pv_Thread = New Thread(New ThreadStart(AddressOf ThreadProcess))
+            ' Set before the thread starts, so a second call at once starts no other thread.
+            IsStarted = True
 
             ' デーモンスレッド
             With pv_Thread
@@ -192,7 +194,6 @@ Partial Public Class Capture
         End If
     End Sub
     Private Sub ThreadProcess()
-        IsStarted = True
         While True
             If UpdateEnable Then
                 UpdateCapture()
@@ -232,9 +233,11 @@ Partial Public Class Capture
             ' end this wait early.
             ResponseSignal.Reset()
             ColorAbsorber.SharedInstance.AddQueue(Me, .Position.X, .Position.Y)
-            ' Waits at most 20 ms. If the worker is not running, AddQueue drops the request, so
-            ' the pixel gets whatever ResponseColor already held.
-            ResponseSignal.WaitOne(20)
+            ' Waits for the answer while the worker runs, so a late answer is never taken for the
+            ' next pixel's. If the worker is not running, AddQueue drops the request, and after
+            ' 20 ms the pixel gets whatever ResponseColor already held.
+            Do Until ResponseSignal.WaitOne(20) OrElse Not ColorAbsorber.SharedInstance.ReceiveProcessIsRunning
+            Loop
 
             .Color.R = ResponseColor.R
             .Color.G = ResponseColor.G
