@@ -98,10 +98,15 @@ Public Class FieldManagement
 #Region "フィールドパネル関連の処理"
 
     ''' <summary>
-    ''' Removes the panels from both the list and the preview, so the two stay in step.
+    ''' Removes the panels from both the list and the preview, so the two stay in step, and
+    ''' releases them and their tooltips.
     ''' </summary>
     Sub ClearFieldPanels()
         With Me
+            For Each FieldPanel In .FieldPanels
+                .ToolTip.SetToolTip(FieldPanel, Nothing)
+                FieldPanel.Dispose()
+            Next
             .FieldPanels.Clear()
             .ScreenPanel.Controls.Clear()
         End With

@@ -80,11 +80,10 @@ Public Class FileLoader
                     ' No external DTDs or entities are fetched while loading.
                     .XmlResolver = Nothing
                     .Load(FilePath)
-                    ' The root is expected as the second child node, after the XML declaration.
-                    ' Without one the lookup gives Nothing, and the parse-error message is shown.
-                    If .ChildNodes.Item(1).Name = "CursorCommanderMap" Then
-                        Name = .ChildNodes.Item(1).Attributes.ItemOf("name").Value
-                        For Each Node In .ChildNodes.Item(1).ChildNodes
+                    ' The root element, with or without an XML declaration or comments before it.
+                    If .DocumentElement.Name = "CursorCommanderMap" Then
+                        Name = .DocumentElement.Attributes.ItemOf("name").Value
+                        For Each Node In .DocumentElement.ChildNodes
                             If Node.Name = "Range" Then
                                 RangeItem = New Range
                                 With RangeItem

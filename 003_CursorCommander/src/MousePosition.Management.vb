@@ -76,12 +76,13 @@ Public Class MousePosition
 #Region "イベントの発生"
 
     ''' <summary>
-    ''' IsStarted is set by the new thread itself, not here. It is a background thread, so it does
-    ''' not keep the process alive.
+    ''' IsStarted is set here, before the thread starts, so a second call or a StopThread at once
+    ''' sees it. It is a background thread, so it does not keep the process alive.
     ''' </summary>
     Sub StartThread()
         If Not IsStarted Then
             pv_MainThread = New Thread(AddressOf ThreadProcess)
+            IsStarted = True
             With pv_MainThread
                 .IsBackground = True
                 .Start()
@@ -90,7 +91,6 @@ Public Class MousePosition
     End Sub
 
     Private Sub ThreadProcess()
-        IsStarted = True
         While True
             If UpdateEnable Then
                 PositionX = Windows.Forms.Cursor.Position.X

@@ -55,8 +55,8 @@ Public Class SettingLoader
                 With XmlDOM
                     .XmlResolver = Nothing
                     .Load(ConfigFilePath)
-                    ' The root is read as the second child node, after the XML declaration.
-                    With .ChildNodes.Item(1)
+                    ' The root element, with or without an XML declaration before it.
+                    With .DocumentElement
                         If .Name = "CursorCommanderSettings" Then
                             TcpPortText = .Attributes.ItemOf("tcp-port").Value
                             ' IsNumeric also accepts decimals and large values. "8080.6" becomes

@@ -24,7 +24,9 @@ Public Class SystemReg
                 ' Opens or creates HKEY_CURRENT_USER\Software\<Directory>. Any failure is ignored,
                 ' so a write can be lost without notice.
                 newDir = .CreateSubKey("Software\" & Directory)
-                newDir.SetValue(argName, argValue, Microsoft.Win32.RegistryValueKind.String)
+                Using newDir
+                    newDir.SetValue(argName, argValue, Microsoft.Win32.RegistryValueKind.String)
+                End Using
             Catch ex As Exception
             End Try
         End With
@@ -35,8 +37,9 @@ Public Class SystemReg
             Try
                 ' A missing key gives Nothing, which throws here and returns argDefault. A missing
                 ' value also returns argDefault.
-                Dim Dir = .OpenSubKey("Software\" & Directory, True)
-                GetValue = Dir.GetValue(argName, argDefault)
+                Using Dir = .OpenSubKey("Software\" & Directory)
+                    GetValue = Dir.GetValue(argName, argDefault)
+                End Using
             Catch ex As Exception
                 GetValue = argDefault
             End Try
