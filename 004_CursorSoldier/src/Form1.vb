@@ -29,7 +29,7 @@ Public Class Form1
         Settings.ConfigFilePath = path
         Settings.Load()
         If Settings.IsLoaded Then
-            Checks.Initialize(Settings.XmlDOM.ChildNodes(1))
+            Checks.Initialize(Settings.XmlDOM.DocumentElement)
             Checks.StartProcess()
             Udp.Close()
             Udp.Initialize()

@@ -387,10 +387,12 @@ Public Class ScreenCheckInfo
 				With Me.Capture
 					.UpdateEnable = False
 					.StopThread()
-					' Counts reset so a restarted item must reach its thresholds again from zero.
+					' Counts and Result reset so a restarted item must reach its thresholds again from
+					' zero before Check reports it.
 					.TrueCount = 0
 					.FalseCount = 0
 				End With
+				Me.Result = False
 			End Sub
 
 			#End Region

@@ -63,7 +63,8 @@ Public Class SettingLoader
 				XmlDOM.Load(ConfigFilePath)
 				With XmlDOM
 					' ヘッダ部の設定
-					With .ChildNodes(1)
+					' The root element, with or without an XML declaration or comments before it.
+					With .DocumentElement
 						If .Name = "CursorSoldierSettings" Then
 							' A missing udp-port attribute throws and is reported by the Catch
 							' below.

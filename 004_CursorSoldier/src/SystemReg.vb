@@ -34,8 +34,10 @@ Public Class SystemReg
 			' Creates HKCU\Software\<Directory> when absent. Any failure is ignored and nothing is
 			' stored.
 			rk = reg.CreateSubKey("Software\" & Me.Directory)
-			' Stored as a string value, so GetValue reads it back as a string.
-			rk.SetValue(argName, argValue, RegistryValueKind.String)
+			Using rk
+				' Stored as a string value, so GetValue reads it back as a string.
+				rk.SetValue(argName, argValue, RegistryValueKind.String)
+			End Using
 		Catch ex As Exception
 
 		End Try
@@ -51,10 +53,12 @@ Public Class SystemReg
 		Dim reg As Microsoft.Win32.RegistryKey
 		reg = My.Computer.Registry.CurrentUser
 		Try
-			rk = reg.OpenSubKey("Software\" & Me.Directory, True)
-			' OpenSubKey returns Nothing when the key does not exist, so this call throws and the
-			' default is returned.
-			GetValue = rk.GetValue(argName, argDefault)
+			rk = reg.OpenSubKey("Software\" & Me.Directory)
+			Using rk
+				' OpenSubKey returns Nothing when the key does not exist, so this call throws and the
+				' default is returned.
+				GetValue = rk.GetValue(argName, argDefault)
+			End Using
 		Catch ex As Exception
 			GetValue = argDefault
 		End Try
