@@ -37,7 +37,12 @@ Friend Module TestScreen
                  form.Bounds = bounds
                  form.Refresh()
              End Sub)
+        ' The first form of a run can take longer than that to show.
+        Dim deadline As Date = Now.AddSeconds(5)
         Thread.Sleep(300)
+        While ColorAbsorber.SharedInstance(bounds.X, bounds.Y).ToArgb() <> color.ToArgb() AndAlso Now < deadline
+            Thread.Sleep(100)
+        End While
         Return form
     End Function
 
