@@ -147,7 +147,6 @@ Public Class ConnectionListener
         Else
             RaiseEvent Event_OccurredMessage("ConnectionListener/StartListening:初期化が完了していません。(Initializeを実行して下さい)")
         End If
-        Return
     End Sub
     Private Sub StartListeningMainProcess()
         Try

@@ -521,9 +521,9 @@ Public Class VirtualClient
         'データのサイズを特定
         Dim SearchStartPoint As Integer = SearchStartPointFromBytes(argBytes, Encoding.UTF8.GetBytes("[->S:]"))
         If SearchStartPoint > 0 Then
-            Dim SearchEndPint As Integer = SearchEndPointFromBytes(argBytes, Encoding.UTF8.GetBytes("[<-S:]"))
-            If SearchEndPint > 0 Then
-                Dim SrcStr As String = Encoding.UTF8.GetString(GetByteData(argBytes, SearchStartPoint, SearchEndPint))
+            Dim SearchEndPoint As Integer = SearchEndPointFromBytes(argBytes, Encoding.UTF8.GetBytes("[<-S:]"))
+            If SearchEndPoint > 0 Then
+                Dim SrcStr As String = Encoding.UTF8.GetString(GetByteData(argBytes, SearchStartPoint, SearchEndPoint))
                 If IsNumeric(SrcStr) Then
                     tmpSize = CInt(SrcStr)
                 End If
@@ -534,9 +534,9 @@ Public Class VirtualClient
         If Not tmpSize < 0 Then
             SearchStartPoint = SearchStartPointFromBytes(argBytes, Encoding.UTF8.GetBytes("[->T:]"))
             If SearchStartPoint > 0 Then
-                Dim SearchEndPint As Integer = SearchEndPointFromBytes(argBytes, Encoding.UTF8.GetBytes("[<-T:]"))
-                If SearchEndPint > 0 Then
-                    Dim SrcStr As String = Encoding.UTF8.GetString(GetByteData(argBytes, SearchStartPoint, SearchEndPint))
+                Dim SearchEndPoint As Integer = SearchEndPointFromBytes(argBytes, Encoding.UTF8.GetBytes("[<-T:]"))
+                If SearchEndPoint > 0 Then
+                    Dim SrcStr As String = Encoding.UTF8.GetString(GetByteData(argBytes, SearchStartPoint, SearchEndPoint))
                     tmpType = SrcStr
 
                     'データの切り出し
@@ -574,7 +574,7 @@ Public Class VirtualClient
                 'それ以降の合致状況をチェック
                 For i2 = 1 To argDivision.Count - 1
                     If i + i2 <= argBytes.Count - 1 Then
-                        If argBytes(i + i2) = argDivision(0 + i2) Then
+                        If argBytes(i + i2) = argDivision(i2) Then
                             '最後まで合致した場合はポイントを加算（i + (argDivision.size-1)にするので-1する）
                             If i2 = argDivision.Count - 1 Then
                                 RetVal += i2
@@ -609,7 +609,7 @@ Public Class VirtualClient
                 'それ以降の合致状況をチェック
                 For i2 = 1 To argDivision.Count - 1
                     If i + i2 <= argBytes.Count - 1 Then
-                        If argBytes(i + i2) = argDivision(0 + i2) Then
+                        If argBytes(i + i2) = argDivision(i2) Then
                             '最後まで合致した場合はポイントを算出
                             If i2 = argDivision.Count - 1 Then
                                 RetVal = i - 1
@@ -768,8 +768,8 @@ Public Class VirtualClient
 
     Public Sub SendText(ByVal value As String)
         If Started Then
-            Dim TextByeCount As Integer = Encoding.UTF8.GetBytes(value).Count
-            Dim SrcBytes As Byte() = Encoding.UTF8.GetBytes("[->S:]" & TextByeCount & "[<-S:][->T:]TEXT[<-T:]" & value)
+            Dim TextByteCount As Integer = Encoding.UTF8.GetBytes(value).Count
+            Dim SrcBytes As Byte() = Encoding.UTF8.GetBytes("[->S:]" & TextByteCount & "[<-S:][->T:]TEXT[<-T:]" & value)
             SyncLock SendingDataQueue
                 SendingDataQueue.Enqueue(SrcBytes)
             End SyncLock
@@ -795,7 +795,6 @@ Public Class VirtualClient
         Try
             Using NewFileStream As New System.IO.FileStream(argSavePath, IO.FileMode.Create, IO.FileAccess.Write)
                 NewFileStream.Write(argFileBytes, 0, argFileBytes.Length)
-                NewFileStream.Close()
             End Using
             RetVal = True
         Catch ex As Exception
@@ -811,7 +810,6 @@ Public Class VirtualClient
                 Using NewFileStream As New System.IO.FileStream(argFilePath, IO.FileMode.Open, IO.FileAccess.Read)
                     ReDim argFileBytes(CInt(NewFileStream.Length - 1))
                     NewFileStream.Read(argFileBytes, 0, argFileBytes.Length)
-                    NewFileStream.Close()
                 End Using
                 RetVal = True
             Catch ex As Exception
