@@ -70,14 +70,14 @@ Public Class FieldManagement
                 ' Fit the screen's aspect ratio inside TopPanel and center it on the spare axis.
                 ' Example: an 800×400 panel and a 1920×1080 screen give height 400, width 711 and
                 ' left 44.
-                If CDbl(TopPanel.Width) / CDbl(TopPanel.Height) > CDbl(.Dimensions.width) / CDbl(.Dimensions.height) Then
+                If TopPanel.Width / TopPanel.Height > .Dimensions.width / .Dimensions.height Then
                     .Height = TopPanel.Height
-                    .Width = TopPanel.Height * (CDbl(.Dimensions.width) / CDbl(.Dimensions.height))
+                    .Width = TopPanel.Height * (.Dimensions.width / .Dimensions.height)
                     .Top = 0
                     .Left = (TopPanel.Width - .Width) / 2
                 Else
                     .Width = TopPanel.Width
-                    .Height = TopPanel.Width * (CDbl(.Dimensions.height) / CDbl(.Dimensions.width))
+                    .Height = TopPanel.Width * (.Dimensions.height / .Dimensions.width)
                     .Top = (TopPanel.Height - .Height) / 2
                     .Left = 0
                 End If
@@ -200,7 +200,7 @@ Public Class FieldManagement
         ''' </summary>
         Public ReadOnly Property StretchSize() As Double
             Get
-                Return CDbl(Me.Dimensions.width) / CDbl(Me.Width)
+                Return Me.Dimensions.width / Me.Width
             End Get
         End Property
 
