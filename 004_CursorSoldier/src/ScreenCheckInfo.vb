@@ -404,7 +404,7 @@ Public Class ScreenCheckInfo
 			''' 3 and stays True until FalseCount reaches 5. If both counts qualify, False wins
 			''' because it is tested second. A threshold of 0 always qualifies.
 			''' </summary>
-			Private Sub pv_CaptureC_EventUpdated() Handles Capture.EventUpdated
+			Private Sub Capture_EventUpdated() Handles Capture.EventUpdated
 				If Me.Capture.TrueCount >= Me.TrueDetect Then
 					Me.Result = True
 				End If
