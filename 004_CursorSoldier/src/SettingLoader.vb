@@ -24,7 +24,7 @@ Public Class SettingLoader
 		End Set
 	End Property
 
-	Private pv_UdpPort As String
+	Private pv_UdpPort As Integer
 	''' <summary>
 	''' Udp-Portを設定する
 	''' </summary>
